@@ -72,7 +72,7 @@ Friend Class NetworkInfo
             Dim Adapters() As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()
 
             'Get the current values from the network interface selected
-            For Each Net In Adapters
+            For Each Net As NetworkInterface In Adapters
                 If IsValidType(Net.NetworkInterfaceType) Then
                     NetInfo = New DataItems.NetInterface
                     NetInfo.ID = Net.Id
@@ -111,7 +111,7 @@ Friend Class NetworkInfo
             Result = False
             If (Not String.IsNullOrWhiteSpace(InterfaceID)) Then
                 Dim Adapters() As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()
-                For Each Net In Adapters
+                For Each Net As NetworkInterface In Adapters
                     If (IsValidType(Net.NetworkInterfaceType)) Then
                         If (StrComp(InterfaceID, Net.Id, CompareMethod.Text) = 0) Then
                             Result = True
