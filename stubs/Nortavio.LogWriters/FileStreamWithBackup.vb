@@ -4,7 +4,8 @@
 ''' <summary>
 ''' A write-only file stream that moves the file to a numbered backup beside it (name.1.ext,
 ''' name.2.ext, ...) when a write would take it past the maximum length, keeping at most the given
-''' number of backups, and then goes on in a new file.
+''' number of backups, and then goes on in a new file. What is written between two flushes (one
+''' trace entry, with Trace.AutoFlush) goes to the file as one write, so no entry is split.
 ''' </summary>
 Public Class FileStreamWithBackup
     Inherits Stream
@@ -15,6 +16,7 @@ Public Class FileStreamWithBackup
     Private ReadOnly m_Mode As FileMode
     Private ReadOnly m_Share As FileShare
     Private m_File As FileStream
+    Private ReadOnly m_Pending As New MemoryStream
 
     Public Sub New(FilePath As String, MaxLength As Long, MaxCount As Integer, Mode As FileMode, Share As FileShare)
         m_Path = FilePath
@@ -26,10 +28,17 @@ Public Class FileStreamWithBackup
     End Sub
 
     Public Overrides Sub Write(Buffer() As Byte, Offset As Integer, Count As Integer)
-        If m_File.Length > 0 AndAlso m_File.Length + Count > m_MaxLength Then
+        m_Pending.Write(Buffer, Offset, Count)
+    End Sub
+
+    Public Overrides Sub Flush()
+        If m_Pending.Length = 0 Then Return
+        If m_File.Length > 0 AndAlso m_File.Length + m_Pending.Length > m_MaxLength Then
             MoveToBackup()
         End If
-        m_File.Write(Buffer, Offset, Count)
+        m_Pending.WriteTo(m_File)
+        m_Pending.SetLength(0)
+        m_File.Flush()
     End Sub
 
     ''' <summary>
@@ -55,12 +64,11 @@ Public Class FileStreamWithBackup
                             Path.GetFileNameWithoutExtension(m_Path) & "." & Number & Path.GetExtension(m_Path))
     End Function
 
-    Public Overrides Sub Flush()
-        m_File.Flush()
-    End Sub
-
     Protected Overrides Sub Dispose(Disposing As Boolean)
-        If Disposing Then m_File.Dispose()
+        If Disposing Then
+            Flush()
+            m_File.Dispose()
+        End If
         MyBase.Dispose(Disposing)
     End Sub
 
@@ -75,13 +83,13 @@ Public Class FileStreamWithBackup
 
     Public Overrides ReadOnly Property Length As Long
         Get
-            Return m_File.Length
+            Return m_File.Length + m_Pending.Length
         End Get
     End Property
 
     Public Overrides Property Position As Long
         Get
-            Return m_File.Position
+            Return m_File.Length + m_Pending.Length
         End Get
         Set(value As Long)
             Throw New NotSupportedException()
