@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' The user32 calls that let a second start ask the running copy to show itself.
 ''' </summary>
