@@ -6,8 +6,8 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 
-dotnet build tests/BravaNix.Tests/BravaNix.Tests.vbproj
-dotnet build stubs/DeviceStandIn/DeviceStandIn.vbproj
+dotnet build --disable-build-servers tests/BravaNix.Tests/BravaNix.Tests.vbproj
+dotnet build --disable-build-servers stubs/DeviceStandIn/DeviceStandIn.vbproj
 
 RUN="bnx$$"
 DEVICE_NS="$RUN-dev"
