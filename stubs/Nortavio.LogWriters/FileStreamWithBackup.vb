@@ -89,7 +89,7 @@ Public Class FileStreamWithBackup
 
     Public Overrides Property Position As Long
         Get
-            Return m_File.Length + m_Pending.Length
+            Return Length
         End Get
         Set(value As Long)
             Throw New NotSupportedException()
