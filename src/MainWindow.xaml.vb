@@ -85,8 +85,7 @@ Partial Class MainWindow
 
     Private Sub cmdScan_Click(sender As Object, e As RoutedEventArgs) Handles cmdScan.Click
         Try
-            SetBusy(True)
-            m_ScanWorker.RunWorkerAsync(NetworkInfo.GetInterfaceInfo(m_InterfaceID).IPAddr)
+            StartWorker(m_ScanWorker)
         Catch ex As Exception
             Trace.WriteLine(ex.ToString)
             SetBusy(False)
@@ -165,8 +164,7 @@ Partial Class MainWindow
                 Else
                     m_UpdateItem.Gateway = "0.0.0.0"
                 End If
-                SetBusy(True)
-                m_UpdateWorker.RunWorkerAsync(NetworkInfo.GetInterfaceInfo(m_InterfaceID).IPAddr)
+                StartWorker(m_UpdateWorker)
             End If
         Catch ex As Exception
             Trace.WriteLine(ex.ToString)
@@ -199,6 +197,15 @@ Partial Class MainWindow
         Finally
             SetBusy(False)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Runs a scan or an update on the chosen interface's address, with the buttons disabled
+    ''' until it ends.
+    ''' </summary>
+    Private Sub StartWorker(Worker As ComponentModel.BackgroundWorker)
+        SetBusy(True)
+        Worker.RunWorkerAsync(NetworkInfo.GetInterfaceInfo(m_InterfaceID).IPAddr)
     End Sub
 
     Private Sub Worker_ProgressChanged(sender As Object, e As ComponentModel.ProgressChangedEventArgs) Handles m_ScanWorker.ProgressChanged, m_UpdateWorker.ProgressChanged
