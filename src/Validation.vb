@@ -175,9 +175,10 @@ Module Validation
                 If IsDefinedAddress(IPAddr1) And IsDefinedAddress(IPAddr2) Then
 
                     ' Parse throws on malformed text, which lands in the Catch and returns False.
-                    Dim IP1Addr As IPAddress = IPAddress.Parse(IPAddr1)
-                    Dim IP2Addr As IPAddress = IPAddress.Parse(IPAddr2)
-                    Dim MaskAddr As IPAddress = IPAddress.Parse(SubnetMask)
+                    ' FixIP first, so "010" reads as 10, as in ValidIPString, and not as octal 8.
+                    Dim IP1Addr As IPAddress = IPAddress.Parse(FixIP(IPAddr1))
+                    Dim IP2Addr As IPAddress = IPAddress.Parse(FixIP(IPAddr2))
+                    Dim MaskAddr As IPAddress = IPAddress.Parse(FixIP(SubnetMask))
 
                     IP1AddrBytes = IP1Addr.GetAddressBytes
                     IP2AddrBytes = IP2Addr.GetAddressBytes

@@ -59,6 +59,7 @@ Public Class ValidationTests
     <InlineData("192.0.2.10", "192.0.2.1", "0.0.0.0", False)>
     <InlineData("192.0.2.10", "0.0.0.0", "255.255.255.0", True)>
     <InlineData("192.0.2", "192.0.2.1", "255.255.255.0", False)>
+    <InlineData("192.0.010.5", "192.0.10.1", "255.255.255.0", True)>
     Public Sub GatewayInTheSameSubnet(IPAddr As String, Gateway As String, Mask As String, Expected As Boolean)
         Assert.Equal(Expected, Validation.IsSameSubnet(IPAddr, Gateway, Mask))
     End Sub
