@@ -554,7 +554,7 @@ Namespace NetComm
         Private Function SendMessageToDevice(MessageToSend As Byte(), DestEndpoints As List(Of Net.IPEndPoint),
                                              WaitForACK As Boolean, TimeoutVal As Integer) As Boolean
 
-            Dim NumRetries As Integer
+            Dim RemainingWait As Integer
             Dim Result As Boolean
             Dim Finished As Boolean
             Dim MessageBytes As Byte()
@@ -589,18 +589,16 @@ Namespace NetComm
                                     Result = True
                                 Else
                                     ' Get the initial values for the timeout and wait
-                                    NumRetries = TimeoutVal
-                                    ' NumRetries holds the remaining wait in milliseconds, not a
-                                    ' count.
+                                    RemainingWait = TimeoutVal
                                     Finished = False
                                     StpWch.Restart()
 
                                     ' Keep waiting until a timeout occurs or the correct response is received
                                     While Not Finished
-                                        If NumRetries <= 0 Then
+                                        If RemainingWait <= 0 Then
                                             Finished = True
                                         Else
-                                            If m_MsgQueue.WaitForData(NumRetries) Then
+                                            If m_MsgQueue.WaitForData(RemainingWait) Then
                                                 If m_MsgQueue.Count > 0 Then
                                                     ' Messages that are not an ACK are taken off the
                                                     ' queue and dropped, and the wait goes on.
@@ -625,7 +623,7 @@ Namespace NetComm
                                             ' Remaining time is measured from this send. After 640
                                             ' ms of a 1000 ms timeout, 360 ms are left. Zero or
                                             ' less ends the wait.
-                                            NumRetries = CInt((TimeoutVal - StpWch.ElapsedMilliseconds))
+                                            RemainingWait = CInt((TimeoutVal - StpWch.ElapsedMilliseconds))
                                         End If
                                     End While
 
