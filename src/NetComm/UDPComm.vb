@@ -565,8 +565,8 @@ Namespace NetComm
             Try
                 Result = False
                 If (MessageToSend.Length > 0) And (m_MainClient IsNot Nothing) And (DestEndpoints IsNot Nothing) Then
-                    ' A zero or negative timeout falls back to 1000 ms.
-                    TimeoutVal = CInt(IIf(TimeoutVal > 0, TimeoutVal, 1000))
+                    ' A zero or negative timeout falls back to ACK_TIMEOUT.
+                    TimeoutVal = CInt(IIf(TimeoutVal > 0, TimeoutVal, ACK_TIMEOUT))
                     StpWch = New Stopwatch
 
                     ' Remove any waiting messages
