@@ -75,14 +75,13 @@ Friend Class ArpControl
 
                     For intIndex = 0 To (intARPTableLen - 1)
 
-                        ' bPhysAddr must hold MAXLEN_PHYSADDR bytes before BlockCopy writes 8
-                        ' bytes into it.
+                        ' bPhysAddr must hold MAXLEN_PHYSADDR bytes before BlockCopy fills it.
                         objMIBARPEntry.Initialize()
                         ' Row n starts at 4 + 24 * n. For n = 2 it starts at 52, and its type
                         ' field at 24 + 48 = 72 is 52 + 20.
                         objMIBARPEntry.dwIndex = BitConverter.ToInt32(bytARPTable, (4 + (24 * intIndex)))
                         objMIBARPEntry.dwPhysAddrLen = BitConverter.ToInt32(bytARPTable, (8 + (24 * intIndex)))
-                        Buffer.BlockCopy(bytARPTable, (12 + (24 * intIndex)), objMIBARPEntry.bPhysAddr, 0, 8)
+                        Buffer.BlockCopy(bytARPTable, (12 + (24 * intIndex)), objMIBARPEntry.bPhysAddr, 0, MAXLEN_PHYSADDR)
                         objMIBARPEntry.dwAddr = BitConverter.ToInt32(bytARPTable, (20 + (24 * intIndex)))
                         objMIBARPEntry.dwType = BitConverter.ToInt32(bytARPTable, (24 + (24 * intIndex)))
 
