@@ -333,7 +333,7 @@ Module Validation
 
         Dim Index As Integer
         Dim ourPart As String
-        Dim ourVal, pxVal, lxVal As Integer
+        Dim ourVal, MinVal, MaxVal As Integer
         Dim ValidPart As Boolean
         Dim ValidAddr As Boolean
         Dim IPParts() As String
@@ -351,24 +351,24 @@ Module Validation
                         If Not String.IsNullOrWhiteSpace(ourPart) Then
                             If ourPart.Length >= 1 And ourPart.Length <= 3 Then
                                 If IsDigitString(ourPart) = True Then
-                                    pxVal = 0
-                                    lxVal = 255
+                                    MinVal = 0
+                                    MaxVal = 255
                                     ' Leading zeros are accepted, so "010" is read as 10.
                                     ourVal = CInt(ourPart)
                                     BytePart(Index - 1) = ourVal
                                     If Not FullRange Then
                                         If Index = 1 Then
-                                            pxVal = 1
-                                            lxVal = 223
+                                            MinVal = 1
+                                            MaxVal = 223
                                         ElseIf Index = 4 Then
-                                            pxVal = 1
-                                            lxVal = 254
+                                            MinVal = 1
+                                            MaxVal = 254
                                         Else
-                                            pxVal = 0
-                                            lxVal = 255
+                                            MinVal = 0
+                                            MaxVal = 255
                                         End If
                                     End If
-                                    If ourVal >= pxVal And ourVal <= lxVal Then
+                                    If ourVal >= MinVal And ourVal <= MaxVal Then
                                         If Index = 1 And ourVal = 127 Then
                                             ValidPart = False
                                         Else
