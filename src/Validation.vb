@@ -190,7 +190,7 @@ Module Validation
                         SameSubnet = False
                     Else
                         For Index = 0 To 3
-                            If (CInt(IP1AddrBytes(Index)) And CInt(MaskAddrBytes(Index))) <> (CInt(IP2AddrBytes(Index)) And CInt(MaskAddrBytes(Index))) Then
+                            If (IP1AddrBytes(Index) And MaskAddrBytes(Index)) <> (IP2AddrBytes(Index) And MaskAddrBytes(Index)) Then
                                 SameSubnet = False
                                 Exit For
                             End If
