@@ -32,18 +32,18 @@ Friend Class NetworkInfo
                 Dim Adapters() As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()
 
                 'Get the current values from the network interface selected
-                Dim Net As NetworkInterface
+                Dim Adapter As NetworkInterface
                 For I As Integer = 0 To Adapters.Length - 1
-                    Net = Adapters(I)
+                    Adapter = Adapters(I)
                     ' The match ignores case. Unlike the other lookups here, it does not skip
                     ' loopback or tunnel adapters.
-                    If (StrComp(InterfaceID, Net.Id, CompareMethod.Text) = 0) Then
+                    If (StrComp(InterfaceID, Adapter.Id, CompareMethod.Text) = 0) Then
                         ' Get the values from the interface
-                        NetInt.ID = Net.Id
-                        NetInt.Description = Net.Description
-                        NetInt.NetType = Net.NetworkInterfaceType
-                        NetInt.Status = Net.OperationalStatus
-                        NetInt.IPAddr = GetInterfaceAddress(Net)
+                        NetInt.ID = Adapter.Id
+                        NetInt.Description = Adapter.Description
+                        NetInt.NetType = Adapter.NetworkInterfaceType
+                        NetInt.Status = Adapter.OperationalStatus
+                        NetInt.IPAddr = GetInterfaceAddress(Adapter)
 
                         ' We found it and got the info no need to look for more devices
                         Exit For
@@ -72,14 +72,14 @@ Friend Class NetworkInfo
             Dim Adapters() As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()
 
             'Get the current values from the network interface selected
-            For Each Net As NetworkInterface In Adapters
-                If IsValidType(Net.NetworkInterfaceType) Then
+            For Each Adapter As NetworkInterface In Adapters
+                If IsValidType(Adapter.NetworkInterfaceType) Then
                     NetInfo = New DataItems.NetInterface
-                    NetInfo.ID = Net.Id
-                    NetInfo.Description = Net.Description
-                    NetInfo.NetType = Net.NetworkInterfaceType
-                    NetInfo.Status = Net.OperationalStatus
-                    NetInfo.IPAddr = GetInterfaceAddress(Net)
+                    NetInfo.ID = Adapter.Id
+                    NetInfo.Description = Adapter.Description
+                    NetInfo.NetType = Adapter.NetworkInterfaceType
+                    NetInfo.Status = Adapter.OperationalStatus
+                    NetInfo.IPAddr = GetInterfaceAddress(Adapter)
 
                     ' Only the adapter whose ID matches ignoring case is marked active. A
                     ' blank ActiveID marks none.
@@ -111,9 +111,9 @@ Friend Class NetworkInfo
             Result = False
             If (Not String.IsNullOrWhiteSpace(InterfaceID)) Then
                 Dim Adapters() As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()
-                For Each Net As NetworkInterface In Adapters
-                    If (IsValidType(Net.NetworkInterfaceType)) Then
-                        If (StrComp(InterfaceID, Net.Id, CompareMethod.Text) = 0) Then
+                For Each Adapter As NetworkInterface In Adapters
+                    If (IsValidType(Adapter.NetworkInterfaceType)) Then
+                        If (StrComp(InterfaceID, Adapter.Id, CompareMethod.Text) = 0) Then
                             Result = True
                             Exit For
                         End If
