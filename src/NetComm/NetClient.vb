@@ -384,7 +384,7 @@ Friend Class NetClient
 
         Dim bytInValue() As Byte = New Byte(3) {}
         Dim bytOutValue() As Byte = New Byte(3) {}
-        Dim objReturn As Boolean = True
+        Dim Result As Boolean = True
         Dim multiAddress As IPAddress
 
         ' Does nothing and returns True while a client or receive thread already exists. Call
@@ -447,18 +447,18 @@ Friend Class NetClient
 
             Catch ex As SocketException
                 'Don't log ip addresses that aren't available (they may be going away).
-                objReturn = False
+                Result = False
                 ' Unavailable addresses still return False and run cleanup, just without a trace.
                 If ex.SocketErrorCode <> SocketError.AddressNotAvailable Then
                     Trace.WriteLine(ex.ToString)
                 End If
 
             Catch ex As Exception
-                objReturn = False
+                Result = False
                 Trace.WriteLine(ex.ToString)
             Finally
                 'Clean up if the client failed to start.
-                If Not objReturn Then
+                If Not Result Then
                     ' Cleanup leaves _Client and _ReceiveThread Nothing, so a later StartClient
                     ' can try again.
                     CloseClient()
@@ -468,7 +468,7 @@ Friend Class NetClient
 
         End If
 
-        Return objReturn
+        Return Result
 
     End Function
 
