@@ -370,10 +370,9 @@ Namespace NetComm
                                     Exit For
                                 End If
 
-                                TempHex = Mid(Text, I, 1)
                                 ' A character above U+00FF makes CByte throw. The outer handler
                                 ' then returns False without sending anything.
-                                Packet(I + 18) = CByte(AscW(TempHex))
+                                Packet(I + 18) = CByte(AscW(Mid(Text, I, 1)))
                             Next
                         End If
                     End If
