@@ -40,7 +40,6 @@ Friend Class MsgQueue
 
         Try
 
-            _BufferData = False
             m_Disposed = False
             m_QueueLock = New Object
             m_DataSignal = New ManualResetEvent(False)

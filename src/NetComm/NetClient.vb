@@ -107,8 +107,6 @@ Friend Class NetClient
     ''' Initialize class members.
     ''' </summary>
     Public Sub New()
-        TTL = DEF_TTL
-        _InitErrors = False
         'Initialize class globals.
         Try
             _TTL = DEF_TTL
